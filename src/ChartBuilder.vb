@@ -1828,6 +1828,7 @@ Public Class ChartBuilder
             tRTN = tPeriodList(0).PctChange
             For tPeriodIDX As Integer = 0 To tPeriodList.Count - 1
                 tDRrow = tDstable.NewRow
+                tRTN = tPeriodList(tPeriodIDX).PctChange
                 ' Example: 1000 after +2% is 1020, then after -1% is 1009.8.
                 vami = (1 + tRTN) * vami
                 ' Taking Abs and negating keeps the drawdown at or below 0, whatever sign the
@@ -1841,7 +1842,6 @@ Public Class ChartBuilder
                 If worstDD > dd Then worstDD = dd
                 If bestDD < dd Then bestDD = dd
 
-                tRTN = tPeriodList(tPeriodIDX).PctChange
                 mx += 1
                 tDstable.Rows.Add(tDRrow)
             Next
@@ -1921,6 +1921,7 @@ Public Class ChartBuilder
             tTotalRTNm1 = bdate
             For tMonth As Integer = 0 To tMonthlyEqC.Count - 1
                 tDRrow = tDstable.NewRow
+                tRTN = tMonthlyEqC(tMonth).PctChange
 
                 ' When the index is negative, the return's sign is flipped so that a gain
                 ' still moves it up. At -100, a return of 0.1 gives -90, where the plain
@@ -1935,7 +1936,6 @@ Public Class ChartBuilder
                 tDRrow(1) = vami
                 If worst > vami Then worst = vami
                 If best < vami Then best = vami
-                tRTN = tMonthlyEqC(tMonth).PctChange
 
                 mx += 1
                 tDstable.Rows.Add(tDRrow)
