@@ -1825,7 +1825,6 @@ Public Class ChartBuilder
             tDstable.Rows.Add(tDRrow)
 
             mx += 1
-            tRTN = tPeriodList(0).PctChange
             For tPeriodIDX As Integer = 0 To tPeriodList.Count - 1
                 tDRrow = tDstable.NewRow
                 tRTN = tPeriodList(tPeriodIDX).PctChange
@@ -1916,7 +1915,6 @@ Public Class ChartBuilder
                 tDRrow(1) = vami
                 tDstable.Rows.Add(tDRrow)
                 mx += 1
-                tRTN = tMonthlyEqC(0).PctChange
             End If
             tTotalRTNm1 = bdate
             For tMonth As Integer = 0 To tMonthlyEqC.Count - 1
