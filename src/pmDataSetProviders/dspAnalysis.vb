@@ -156,10 +156,11 @@ Namespace Global.pmDataSetProviders
             For i As Integer = 0 To BarCount - 1
                 Dim tDate As Date = BarDate(i)
                 Dim tEquity As Double = Equity(i, True)
-                If tPeriod Is Nothing OrElse periodStart(tDate) <> tPeriodStart Then
+                Dim tBarPeriodStart As Date = periodStart(tDate)
+                If tPeriod Is Nothing OrElse tBarPeriodStart <> tPeriodStart Then
                     If tPeriod IsNot Nothing Then tPrevEquity += tPeriod.Change
                     tPeriod = New pmReports.ReportPeriodic.EquityPeriod With {.StartDate = tDate, .Previous = tPeriod}
-                    tPeriodStart = periodStart(tDate)
+                    tPeriodStart = tBarPeriodStart
                     tPeriods.Add(tPeriod)
                 End If
                 tPeriod.Change = tEquity - tPrevEquity
