@@ -1420,7 +1420,7 @@ Public Class ChartBuilder
             tStartingEquity = .InitialCapital
             tRunningEquity = tStartingEquity
             worstPct = 0
-            ddPct = Double.MinValue
+            ddPct = 0
             'Find the last gain to a new peak, used as the height of the new peak markers
             For i = 0 To tDSTimesByDate.Count - 1
                 tRunningEquity += tDSTimesByDate(i).Change

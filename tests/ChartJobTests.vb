@@ -180,6 +180,8 @@ Public Class ChartJobTests
         Assert.Equal(V(0, -2000 / 105000, 0), TestResults.Values(tChart, "Underwater %"))
         Assert.Equal(V(tMarker, 0, tMarker), TestResults.Values(tChart, "New Peak"))
         AssertRange(tChart, -2000 / 105000, tMarker)
+        'Equity that never regains initial capital has no markers, and the axis tops out at 0
+        AssertRange(New TestResults().MonthBars(99000, 98000).Draw(pexChartType.pexUnderwaterEquityMonthly), -0.02, 0)
     End Sub
 
     <Fact>
