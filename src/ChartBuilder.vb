@@ -153,11 +153,6 @@ Public Class ChartBuilder
 
 #Region "------------ CREATE CHARTS -----------------------"
 
-    Private Structure TradeDateNumberForSort
-        Dim tDate As Date
-        Dim tNumb As Integer
-    End Structure
-
     ''' <summary>
     ''' One row per bar holding the equity close. TradeOpen, TradeCloseWin and TradeCloseLose
     ''' hold that same equity value on bars where a marker is placed, and 1.0E+108 elsewhere.
@@ -555,10 +550,7 @@ Public Class ChartBuilder
         'The last equity date gives the row of the final equity value
         Dim tDTByIdx As Data.DataRow() = res.EquityTable(False, -1).Select("", "EquityDate DESC")
 
-        Dim tNumPoints As Integer = 0
         Dim tNumSymbols As Integer = res.InstrumentCount - 1
-        Dim tEquityArray(displaySymbols.Length - 1, tNumPoints) As Double
-        Dim tBarDatesArray(tNumPoints) As Date
 
         tDstable.Columns.Add(New Data.DataColumn("Symbol", GetType(String)))
         tDstable.Columns.Add(New Data.DataColumn("PNL", GetType(Double)))
@@ -960,10 +952,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
 
         Return tDs
 
@@ -1119,10 +1107,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDS.Tables.Add(tInfoDs)
 
-        tDSRow = Nothing
-        tDsTable = Nothing
-        tInfoDs = Nothing
-
         Return tDS
 
     End Function
@@ -1139,7 +1123,6 @@ Public Class ChartBuilder
         Dim tDs As New DataSet()
         Dim tReturn, tDrawdown As Double
         Dim mx As Long
-        Dim bdate As Date = DateAndTime.Today.AddMonths(-12)
 
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DATE, GetType(System.DateTime)))
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_RETURN, GetType(Double)))
@@ -1167,7 +1150,6 @@ Public Class ChartBuilder
                 tDRrow(1) = tReturn
                 tDRrow(2) = tDrawdown
                 tDstable.Rows.Add(tDRrow)
-                bdate = bdate.AddMonths(1)
             Next
 
         End With
@@ -1187,10 +1169,6 @@ Public Class ChartBuilder
         tInfoDs.Rows.Add(tDRrow)
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
-
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
 
 
         Return tDs
@@ -1263,10 +1241,6 @@ Public Class ChartBuilder
         tInfoDs.Rows.Add(tDRrow)
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
-
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
 
         Return tDs
     End Function
@@ -1370,10 +1344,6 @@ Public Class ChartBuilder
         tInfoDs.Rows.Add(tDSRow)
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
-
-        tDSRow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
 
         Return tDs
     End Function
@@ -1498,9 +1468,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDSRow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
         Return tDs
 
     End Function
@@ -1629,10 +1596,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
         Return tDs
     End Function
 
@@ -1710,10 +1673,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
         Return tDs
     End Function
 
@@ -1763,10 +1722,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
         Return tDs
     End Function
 
@@ -1782,8 +1737,6 @@ Public Class ChartBuilder
         Dim tDstable As New Data.DataTable
         Dim tDRrow As Data.DataRow
         Dim tPeriodList As List(Of pmReports.ReportPeriodic.EquityPeriod) = Nothing
-        Dim mx As Integer
-        Dim bdate As Long
 
         Select Case chartType
             Case pmCharts.pmChart.pexChartType.pexVAMIandMonthlyDraw
@@ -1799,11 +1752,9 @@ Public Class ChartBuilder
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DRAWDOWN, GetType(Double)))
 
         With res
-            mx = 0
-            ' bdate holds the starting index value of 1000. worst and best are seeded with it,
-            ' so the VAMI range always includes 1000.
-            bdate = 1000
-            vami = bdate
+            ' The index starts at 1000. worst and best are seeded with it, so the VAMI range
+            ' always includes 1000.
+            vami = 1000
             worst = vami
             best = vami
             worstDD = Double.MaxValue
@@ -1824,7 +1775,6 @@ Public Class ChartBuilder
             tDRrow(2) = 0
             tDstable.Rows.Add(tDRrow)
 
-            mx += 1
             For tPeriodIDX As Integer = 0 To tPeriodList.Count - 1
                 tDRrow = tDstable.NewRow
                 tRTN = tPeriodList(tPeriodIDX).PctChange
@@ -1841,7 +1791,6 @@ Public Class ChartBuilder
                 If worstDD > dd Then worstDD = dd
                 If bestDD < dd Then bestDD = dd
 
-                mx += 1
                 tDstable.Rows.Add(tDRrow)
             Next
         End With
@@ -1877,10 +1826,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
         Return tDs
     End Function
 
@@ -1902,9 +1847,7 @@ Public Class ChartBuilder
             tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DATE, GetType(System.DateTime)))
             tDstable.Columns.Add(New Data.DataColumn("VAMI", GetType(Double)))
 
-            Dim mx As Integer = 0
-            Dim bdate As Long = 1000
-            vami = bdate
+            vami = 1000
             worst = vami
             best = vami
 
@@ -1914,9 +1857,7 @@ Public Class ChartBuilder
                 tDRrow(0) = tFirstDate
                 tDRrow(1) = vami
                 tDstable.Rows.Add(tDRrow)
-                mx += 1
             End If
-            tTotalRTNm1 = bdate
             For tMonth As Integer = 0 To tMonthlyEqC.Count - 1
                 tDRrow = tDstable.NewRow
                 tRTN = tMonthlyEqC(tMonth).PctChange
@@ -1935,7 +1876,6 @@ Public Class ChartBuilder
                 If worst > vami Then worst = vami
                 If best < vami Then best = vami
 
-                mx += 1
                 tDstable.Rows.Add(tDRrow)
             Next
 
@@ -1958,10 +1898,6 @@ Public Class ChartBuilder
         tInfoDs.Rows.Add(tDRrow)
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
-
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
 
         Return tDs
     End Function
@@ -2195,9 +2131,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
         Return tDs
     End Function
 
@@ -2283,10 +2216,6 @@ Public Class ChartBuilder
 
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
         Return tDs
     End Function
 
@@ -2312,7 +2241,6 @@ Public Class ChartBuilder
             valueLarge = Double.MaxValue
             DSBarDate = Microsoft.VisualBasic.DateAndTime.Today
             Dim tDRrow As Data.DataRow
-            Dim curbar As Integer = 0
             For tBar = 0 To res.BarCount - 1
                 tDRrow = tDstable.NewRow
                 DSBarDate = res.BarDate(CInt(tBar))
@@ -2326,7 +2254,6 @@ Public Class ChartBuilder
                 tDstable.Rows.Add(tDRrow)
             Next
             tDRrow = tDstable.NewRow
-            curbar = curbar + 1
 
             If valueSmall < runningEquity Then valueSmall = runningEquity
             If valueLarge > runningEquity Then valueLarge = runningEquity
@@ -2360,10 +2287,6 @@ Public Class ChartBuilder
         tInfoDs.Rows.Add(tInfoRow)
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
-
-        tInfoRow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
 
         Return tDs
     End Function
@@ -2465,10 +2388,6 @@ Public Class ChartBuilder
         tInfoDs.TableName = "Config"
         tDs.Tables.Add(tInfoDs)
 
-        tDRrow = Nothing
-        tDstable = Nothing
-        tInfoDs = Nothing
-
         Return tDs
 
     End Function
@@ -2535,10 +2454,6 @@ Public Class ChartBuilder
         tDTInfo.TableName = "Config"
         tDS.Tables.Add(tDTInfo)
 
-        tDSRow = Nothing
-        tDT = Nothing
-        tDTInfo = Nothing
-
         Return tDS
     End Function
 
@@ -2602,10 +2517,6 @@ Public Class ChartBuilder
         tDTInfo.Rows.Add(tDSRow)
         tDTInfo.TableName = "Config"
         tDS.Tables.Add(tDTInfo)
-
-        tDSRow = Nothing
-        tDT = Nothing
-        tDTInfo = Nothing
 
         Return tDS
     End Function
