@@ -186,44 +186,39 @@ Public Class ChartBuilder
 
         Dim tTWByDateList As New System.Collections.SortedList     'Trade exits by date, the value is True for a winning trade
         Dim tTEByDateList As New System.Collections.SortedList     'Trade entries by date
-        Try
-            Dim tTradeDS As DataTable = res.TradeTable
+        Dim tTradeDS As DataTable = res.TradeTable
 
-            If tTradeDS IsNot Nothing Then
-                For i = 0 To tTradeDS.Rows.Count - 1
-                    Dim tDSRowTR As DataRow = tTradeDS.Rows(i)
+        If tTradeDS IsNot Nothing Then
+            For i = 0 To tTradeDS.Rows.Count - 1
+                Dim tDSRowTR As DataRow = tTradeDS.Rows(i)
 
-                    Dim TradeDateEntry As Date = Nothing
-                    TradeDateEntry = dspBase.GetDBDate(tDSRowTR, "TradeDate")
-                    Dim dEntryTime As Date = dspBase.GetDBDate(tDSRowTR, "TradeTime")
-                    ' Only the hour and minute of TradeTime are added, so trades in the same
-                    ' minute share one key and seconds are dropped.
-                    TradeDateEntry = TradeDateEntry.AddHours(dEntryTime.Hour)
-                    TradeDateEntry = TradeDateEntry.AddMinutes(dEntryTime.Minute)
+                Dim TradeDateEntry As Date = dspBase.GetDBDate(tDSRowTR, "TradeDate")
+                Dim dEntryTime As Date = dspBase.GetDBDate(tDSRowTR, "TradeTime")
+                ' Only the hour and minute of TradeTime are added, so trades in the same
+                ' minute share one key and seconds are dropped.
+                TradeDateEntry = TradeDateEntry.AddHours(dEntryTime.Hour)
+                TradeDateEntry = TradeDateEntry.AddMinutes(dEntryTime.Minute)
 
-                    If pmData.IsTradeExit(dspBase.GetDBString(tDSRowTR, "Type")) Then
+                If pmData.IsTradeExit(dspBase.GetDBString(tDSRowTR, "Type")) Then
 
-                        'Need to see if a trade exit has already been added to this date.
-                        If tTWByDateList(TradeDateEntry) Is Nothing Then
-                            ' Only the first exit at a given minute is kept, and its flag
-                            ' decides win or loss for that key. A Profit of exactly 0 counts
-                            ' as a win.
-                            tTWByDateList.Add(TradeDateEntry, (dspBase.GetDBDouble(tDSRowTR, "Profit") >= 0))
-                        End If
-                    Else
-                        ' Entries are deduplicated the same way. The value is the date itself,
-                        ' so GetByIndex below reads the date.
-                        If tTEByDateList(TradeDateEntry) Is Nothing Then
-                            tTEByDateList.Add(TradeDateEntry, TradeDateEntry)
-                        End If
-
+                    'Need to see if a trade exit has already been added to this date.
+                    If tTWByDateList(TradeDateEntry) Is Nothing Then
+                        ' Only the first exit at a given minute is kept, and its flag
+                        ' decides win or loss for that key. A Profit of exactly 0 counts
+                        ' as a win.
+                        tTWByDateList.Add(TradeDateEntry, (dspBase.GetDBDouble(tDSRowTR, "Profit") >= 0))
                     End If
-                Next
+                Else
+                    ' Entries are deduplicated the same way. The value is the date itself,
+                    ' so GetByIndex below reads the date.
+                    If tTEByDateList(TradeDateEntry) Is Nothing Then
+                        tTEByDateList.Add(TradeDateEntry, TradeDateEntry)
+                    End If
 
-            End If
-        Catch ex As Exception
-            Throw
-        End Try
+                End If
+            Next
+
+        End If
 
         ' With no exits the array is sized -1, which is empty, and the bar loop never marks a
         ' close. SortedList keys come out in ascending date order, which the single forward
@@ -495,7 +490,7 @@ Public Class ChartBuilder
             End If
             Dim tDSRow As Data.DataRow = tDstable.NewRow
             tDSRow(0) = tRangeLabel
-            tDSRow(1) = CDbl(tNumTrades)
+            tDSRow(1) = tNumTrades
             tDstable.Rows.Add(tDSRow)
             If tNumTrades > tTotalMaxval Then tTotalMaxval = tNumTrades
         Next
@@ -655,10 +650,8 @@ Public Class ChartBuilder
         Dim tNumGroups As Integer = tStrategyGroupDS.Rows.Count - 1
 
         Dim tGroupIDs(tNumGroups) As Integer
-        Dim tEquityArray(,) As Double = Nothing
-        ReDim tEquityArray(tNumGroups, tNumPoints)
-        Dim tBarDatesArray() As Date = Nothing
-        ReDim tBarDatesArray(tNumPoints)
+        Dim tEquityArray(tNumGroups, tNumPoints) As Double
+        Dim tBarDatesArray(tNumPoints) As Date
 
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DATE, GetType(System.DateTime)))
         tInfoDs.Columns.Add(New Data.DataColumn("Legend", GetType(String)))
@@ -770,10 +763,8 @@ Public Class ChartBuilder
         Dim tNumSymbols As Integer = res.InstrumentCount - 1
         Dim tNumDisplaySymbols As Integer = displaySymbols.Length - 1
 
-        Dim tEquityArray(,) As Double = Nothing
-        ReDim tEquityArray(tNumDisplaySymbols, tNumPoints)
-        Dim tBarDatesArray() As Date = Nothing
-        ReDim tBarDatesArray(tNumPoints)
+        Dim tEquityArray(tNumDisplaySymbols, tNumPoints) As Double
+        Dim tBarDatesArray(tNumPoints) As Date
 
         tDstable = New Data.DataTable
         tInfoDs = New Data.DataTable
@@ -1122,7 +1113,7 @@ Public Class ChartBuilder
         Dim tDRrow As Data.DataRow
         Dim tDs As New DataSet()
         Dim tReturn, tDrawdown As Double
-        Dim mx As Long
+        Dim mx As Integer
 
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DATE, GetType(System.DateTime)))
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_RETURN, GetType(Double)))
@@ -1136,8 +1127,8 @@ Public Class ChartBuilder
             If tMonthlyEqC Is Nothing Then Return Nothing
             For mx = 0 To tMonthlyEqC.Count - 1
                 tDRrow = tDstable.NewRow
-                tReturn = tMonthlyEqC(CInt(mx)).PctChange
-                tDrawdown = -1 * tMonthlyEqC(CInt(mx)).Drawdown
+                tReturn = tMonthlyEqC(mx).PctChange
+                tDrawdown = -tMonthlyEqC(mx).Drawdown
                 ' worst collects the highest and best the lowest value across both series, so
                 ' best feeds MinimumY and worst feeds MaximumY. They are seeded with
                 ' Integer.MinValue and Integer.MaxValue.
@@ -1146,7 +1137,7 @@ Public Class ChartBuilder
                 If worst < tDrawdown Then worst = tDrawdown
                 If best > tDrawdown Then best = tDrawdown
 
-                tDRrow(0) = tMonthlyEqC(CInt(mx)).StartDate
+                tDRrow(0) = tMonthlyEqC(mx).StartDate
                 tDRrow(1) = tReturn
                 tDRrow(2) = tDrawdown
                 tDstable.Rows.Add(tDRrow)
@@ -1252,7 +1243,7 @@ Public Class ChartBuilder
     ''' </summary>
     Public Shared Function PortProfitChart(ByVal res As dspAnalysis) As DataSet
 
-        Dim tNumInst As Long
+        Dim tNumInst As Integer
         Dim cumProf As Double = 0
         Dim isprofit As Boolean
 
@@ -1263,8 +1254,8 @@ Public Class ChartBuilder
         Dim tvalue, cummProf As Double
         Dim othervalue As Double = 0
         Dim mx As Integer = 0
-        Dim i As Long
-        Dim profitmarket As Long = 0
+        Dim i As Integer
+        Dim profitmarket As Integer = 0
 
         tDstable.Columns.Add(New Data.DataColumn("Label", GetType(String)))
         tDstable.Columns.Add(New Data.DataColumn("Value", GetType(Double)))
@@ -1275,12 +1266,12 @@ Public Class ChartBuilder
                 isprofit = False
 
                 If .NetProfit > 0 Then
-                    isprofit = (.InstrumentNetProfit(CInt(i)) > 0)
+                    isprofit = (.InstrumentNetProfit(i) > 0)
                 Else
-                    isprofit = (.InstrumentNetProfit(CInt(i)) < 0)
+                    isprofit = (.InstrumentNetProfit(i) < 0)
                 End If
                 If isprofit Then
-                    cumProf = cumProf + .InstrumentNetProfit(CInt(i))
+                    cumProf = cumProf + .InstrumentNetProfit(i)
                     mx = mx + 1
                 End If
             Next
@@ -1296,18 +1287,18 @@ Public Class ChartBuilder
                 tDSRow = tDstable.NewRow
                 isprofit = False
                 If .NetProfit > 0 Then
-                    isprofit = (.InstrumentNetProfit(CInt(i)) > 0)
+                    isprofit = (.InstrumentNetProfit(i) > 0)
                 Else
-                    isprofit = (.InstrumentNetProfit(CInt(i)) < 0)
+                    isprofit = (.InstrumentNetProfit(i) < 0)
                 End If
                 If isprofit Then
-                    cummProf = .InstrumentNetProfit(CInt(i))
+                    cummProf = .InstrumentNetProfit(i)
                     ' Up to 12 contributors all get their own bar. With 13 or more, only those
                     ' above tvalue do, and the rest are summed into "Other Markets".
                     If mx < 13 Or cummProf > tvalue Then
 
                         profitmarket += 1
-                        tDSRow(0) = .InstrumentSymbol(CInt(i))
+                        tDSRow(0) = .InstrumentSymbol(i)
                         tDSRow(1) = cummProf
                         tDstable.Rows.Add(tDSRow)
                     Else
@@ -1630,10 +1621,7 @@ Public Class ChartBuilder
             For i As Integer = tNPeriods - 1 To tMonthlyEqC.Count - 1
 
                 tSharpe = tMonthlyEqC(i).RollingSharpe(tNPeriods)
-                ' Equals is used here because NaN = NaN is False in Visual Basic, while
-                ' Double.Equals reports two NaN values as equal. With = in its place, NaN
-                ' Sharpe values would be written into the table.
-                If Not tSharpe.Equals(Double.NaN) Then
+                If Not Double.IsNaN(tSharpe) Then
                     tDRrow = tDstable.NewRow
                     tDRrow(0) = tMonthlyEqC(i).StartDate
                     tDRrow(1) = tSharpe
@@ -1677,7 +1665,7 @@ Public Class ChartBuilder
     End Function
 
     Public Shared Function CreateMonthlyPctReturn(ByVal res As dspAnalysis) As DataSet
-        Dim tBar As Long
+        Dim tBar As Integer
         Dim worst, best As Double
         Dim bdate As Date
         Dim tDs As New DataSet()
@@ -1695,8 +1683,8 @@ Public Class ChartBuilder
             worst = Double.MaxValue
             For tBar = 0 To tMonthlyEqC.Count - 1
                 tDRrow = tDstable.NewRow
-                Dim tNPeriodPctChange As Double = tMonthlyEqC(CInt(tBar)).PctChange
-                bdate = tMonthlyEqC(CInt(tBar)).StartDate
+                Dim tNPeriodPctChange As Double = tMonthlyEqC(tBar).PctChange
+                bdate = tMonthlyEqC(tBar).StartDate
                 If best < tNPeriodPctChange Then best = tNPeriodPctChange
                 If worst > tNPeriodPctChange Then worst = tNPeriodPctChange
                 tDRrow(0) = bdate
@@ -1782,7 +1770,7 @@ Public Class ChartBuilder
                 vami = (1 + tRTN) * vami
                 ' Taking Abs and negating keeps the drawdown at or below 0, whatever sign the
                 ' period stores.
-                dd = -1 * Math.Abs(tPeriodList(tPeriodIDX).Drawdown)
+                dd = -Math.Abs(tPeriodList(tPeriodIDX).Drawdown)
                 tDRrow(0) = tPeriodList(tPeriodIDX).StartDate
                 tDRrow(1) = vami
                 tDRrow(2) = dd
@@ -1834,7 +1822,7 @@ Public Class ChartBuilder
     ''' first month. Returns Nothing for missing or empty MonthlyData.
     ''' </summary>
     Public Shared Function CreateVAMI(ByVal res As dspAnalysis) As DataSet
-        Dim tTotalRTNm1, vami, tRTN, worst, best As Double
+        Dim vami, tRTN, worst, best As Double
         Dim tDs As New DataSet()
         Dim tInfoDs As New Data.DataTable
         Dim tDstable As New Data.DataTable
@@ -1866,11 +1854,10 @@ Public Class ChartBuilder
                 ' still moves it up. At -100, a return of 0.1 gives -90, where the plain
                 ' formula would give -110.
                 If vami < 0 Then
-                    tTotalRTNm1 = (1 + (tRTN * -1)) * vami
+                    vami = (1 - tRTN) * vami
                 Else
-                    tTotalRTNm1 = (1 + tRTN) * vami
+                    vami = (1 + tRTN) * vami
                 End If
-                vami = tTotalRTNm1
                 tDRrow(0) = tMonthlyEqC(tMonth).StartDate
                 tDRrow(1) = vami
                 If worst > vami Then worst = vami
@@ -2027,7 +2014,7 @@ Public Class ChartBuilder
             End If
             Dim tdsRow As Data.DataRow = tdsTable.NewRow
             tdsRow(0) = tlim
-            tdsRow(1) = CType(tCount, Double)
+            tdsRow(1) = tCount
 
             tdsTable.Rows.Add(tdsRow)
             If tCount > tMaxCount Then tMaxCount = tCount
@@ -2144,8 +2131,8 @@ Public Class ChartBuilder
         Dim tInfoDs As New Data.DataTable
         Dim tDstable As New Data.DataTable
 
-        Dim best As Double = System.Double.MinValue
-        Dim worst As Double = System.Double.MaxValue
+        Dim best As Double = Double.MinValue
+        Dim worst As Double = Double.MaxValue
         Dim tDRrow As Data.DataRow
 
         With res
@@ -2224,7 +2211,7 @@ Public Class ChartBuilder
     ''' more row. With no bars, that single row holds today's date and InitialCapital.
     ''' </summary>
     Public Shared Function CreateUnusedCapital(ByVal res As dspAnalysis) As DataSet
-        Dim tBar As Long
+        Dim tBar As Integer
         Dim valueLarge As Double
         Dim valueSmall As Double
         Dim runningEquity As Double
@@ -2239,12 +2226,12 @@ Public Class ChartBuilder
             tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_REPORT_PCT, GetType(Double)))
             valueSmall = Double.MinValue
             valueLarge = Double.MaxValue
-            DSBarDate = Microsoft.VisualBasic.DateAndTime.Today
+            DSBarDate = DateAndTime.Today
             Dim tDRrow As Data.DataRow
             For tBar = 0 To res.BarCount - 1
                 tDRrow = tDstable.NewRow
-                DSBarDate = res.BarDate(CInt(tBar))
-                runningEquity = res.EquityCashOnHand(CInt(tBar))
+                DSBarDate = res.BarDate(tBar)
+                runningEquity = res.EquityCashOnHand(tBar)
                 ' valueSmall collects the highest and valueLarge the lowest value, so
                 ' valueLarge feeds MinimumY and valueSmall feeds MaximumY.
                 If valueSmall < runningEquity Then valueSmall = runningEquity
@@ -2332,7 +2319,7 @@ Public Class ChartBuilder
                     ' NaN efficiencies are dropped here, so they count neither in the rows nor
                     ' in the mean.
                     If Not Double.IsNaN(Ek) Then
-                        tTDIByDateList.Add((iTrade), Ek)
+                        tTDIByDateList.Add(iTrade, Ek)
                     End If
 
                 End If
