@@ -775,19 +775,19 @@ Public Class ChartBuilder
 
         For iSym As Integer = 0 To tNumSymbols
             Dim tStockID As Integer = res.InstrumentID(iSym)
-            ' Ksym is the position in displaySymbols and becomes the column suffix and the
-            ' Legends ID. Each entry of displaySymbols must be a distinct ID of an instrument
-            ' in res. The row loop below writes columns e0..eN for every position, and IndexOf
+            ' tDisplayIdx is the position in displaySymbols and becomes the column suffix and
+            ' the Legends ID. Each entry of displaySymbols must be a distinct ID of an
+            ' instrument in res. The row loop below writes columns e0..eN for every position, and IndexOf
             ' returns only the first match of a repeated ID.
-            Dim Ksym As Integer = Array.IndexOf(displaySymbols, tStockID)
-            If Ksym < 0 Then Continue For
+            Dim tDisplayIdx As Integer = Array.IndexOf(displaySymbols, tStockID)
+            If tDisplayIdx < 0 Then Continue For
 
             Dim tSymbol As String = res.InstrumentSymbol(iSym)
             'Build the table schema
-            tDstable.Columns.Add(New Data.DataColumn("e" & Ksym.ToString, GetType(Double)))
+            tDstable.Columns.Add(New Data.DataColumn("e" & tDisplayIdx.ToString, GetType(Double)))
             tDSRow = tInfoDs.NewRow()
             tDSRow.Item("Legend") = tSymbol
-            tDSRow.Item("ID") = Ksym
+            tDSRow.Item("ID") = tDisplayIdx
             tInfoDs.Rows.Add(tDSRow)
 
             Dim tData As Double() = res.InstrumentEquityArray(res.InstrumentID(iSym), False, True, -1)
@@ -797,10 +797,10 @@ Public Class ChartBuilder
                 tBarDatesArray(j) = xValue
                 ' A symbol without an equity array plots as a flat 0 line.
                 If tData Is Nothing Then
-                    tEquityArray(Ksym, j) = 0
+                    tEquityArray(tDisplayIdx, j) = 0
                 Else
                     Dim tBarIDX As Integer = CInt(tDTByIdx(j).Item("RowID"))
-                    tEquityArray(Ksym, j) = tData(tBarIDX)
+                    tEquityArray(tDisplayIdx, j) = tData(tBarIDX)
                 End If
             Next
         Next
@@ -961,7 +961,7 @@ Public Class ChartBuilder
         Dim tInfoDs As New Data.DataTable
         Dim tDsTable As New Data.DataTable
         Dim tDSRow As Data.DataRow
-        Dim i, tTradeNumber, tTradeNumb As Integer
+        Dim i, tExitRow, tTradeNumber As Integer
         Dim tNumRows As Integer = 0
 
         tDsTable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_PROFIT, GetType(Double)))
@@ -975,9 +975,9 @@ Public Class ChartBuilder
         Dim tMinY As Double = Double.MaxValue
         Dim tMaxX As Double = Double.MinValue
         Dim tMinX As Double = Double.MaxValue
-        Dim RUorDDamount As Double
+        Dim tResult As Double
 
-        Dim tDTByBarIdx As New System.Collections.SortedList
+        Dim tExitRows As New System.Collections.SortedList
         ' res.TradeTable must not be Nothing here; a null table throws on the next line, and
         ' DrawChart falls back to pexNotDefined.
         Dim tTradesDS As DataTable = res.TradeTable
@@ -985,27 +985,27 @@ Public Class ChartBuilder
             If pmData.IsTradeExit(dspBase.GetDBString(tTradesDS.Rows(i), "Type")) Then
                 ' Key and value are both the trade table row index of an exit, so the list
                 ' yields exits in table order.
-                tDTByBarIdx.Add(i, i)
+                tExitRows.Add(i, i)
             End If
         Next
 
-        Dim RUorDDpct As Double
-        For i = 0 To tDTByBarIdx.Count - 1
-            tTradeNumber = CInt(tDTByBarIdx.GetKey(i))
+        Dim RUorDD As Double
+        For i = 0 To tExitRows.Count - 1
+            tExitRow = CInt(tExitRows.GetKey(i))
 
-            tTradeNumb = dspBase.GetDBInteger(tTradesDS.Rows(tTradeNumber), "TradeNumber")
+            tTradeNumber = dspBase.GetDBInteger(tTradesDS.Rows(tExitRow), "TradeNumber")
 
             'Fill the gaps up to this trade number with empty points
-            For r As Integer = tNumRows To tTradeNumb - 1
+            For r As Integer = tNumRows To tTradeNumber - 1
                 tDSRow = tDsTable.NewRow
                 tDSRow(0) = 1.0E+108
                 tDSRow(1) = 1.0E+108
                 tDSRow(2) = 1.0E+108
-                tDSRow(3) = tTradeNumb
+                tDSRow(3) = tTradeNumber
                 tDsTable.Rows.Add(tDSRow)
                 tNumRows += 1
             Next
-            tRowIdx = CInt(tDTByBarIdx.Item(tTradeNumber))
+            tRowIdx = CInt(tExitRows.Item(tExitRow))
 
             'We now need to consider the cases for long Versus short positions.
             'IN both cases profit < 0 can occur
@@ -1013,28 +1013,27 @@ Public Class ChartBuilder
 
             Select Case itype
                 Case pexChartType.pexExcAdverseDollar
-                    RUorDDpct = dspBase.GetDBDouble(TradeTableRow, "Drawdown")
-                    RUorDDamount = dspBase.GetDBDouble(TradeTableRow, "Profit")
+                    RUorDD = dspBase.GetDBDouble(TradeTableRow, "Drawdown")
+                    tResult = dspBase.GetDBDouble(TradeTableRow, "Profit")
                 Case pexChartType.pexExcAdversePct
-                    RUorDDpct = dspBase.GetDBDouble(TradeTableRow, "DrawdownPct")
-                    RUorDDamount = dspBase.GetDBDouble(TradeTableRow, "PctProfit")
+                    RUorDD = dspBase.GetDBDouble(TradeTableRow, "DrawdownPct")
+                    tResult = dspBase.GetDBDouble(TradeTableRow, "PctProfit")
                 Case pexChartType.pexExcFavDollar
-                    RUorDDpct = dspBase.GetDBDouble(TradeTableRow, "Runup")
-                    RUorDDamount = dspBase.GetDBDouble(TradeTableRow, "Profit")
+                    RUorDD = dspBase.GetDBDouble(TradeTableRow, "Runup")
+                    tResult = dspBase.GetDBDouble(TradeTableRow, "Profit")
                 Case pexChartType.pexExcFavPct
-                    RUorDDpct = dspBase.GetDBDouble(TradeTableRow, "RunupPct")
-                    RUorDDamount = dspBase.GetDBDouble(TradeTableRow, "PctProfit")
+                    RUorDD = dspBase.GetDBDouble(TradeTableRow, "RunupPct")
+                    tResult = dspBase.GetDBDouble(TradeTableRow, "PctProfit")
             End Select
             tDSRow = tDsTable.NewRow
-            Dim RUorDD As Double = RUorDDamount
             ' A result of exactly 0 counts as a winner.
-            If RUorDD >= 0 Then
-                tDSRow(0) = RUorDD
-                tDSRow(2) = Math.Abs(RUorDDpct)
+            If tResult >= 0 Then
+                tDSRow(0) = tResult
+                tDSRow(2) = Math.Abs(RUorDD)
                 tDSRow(1) = 1.0E+108
             Else
-                tDSRow(1) = Math.Abs(RUorDD)
-                tDSRow(2) = Math.Abs(RUorDDpct)
+                tDSRow(1) = Math.Abs(tResult)
+                tDSRow(2) = Math.Abs(RUorDD)
                 tDSRow(0) = 1.0E+108
             End If
 
@@ -1119,8 +1118,8 @@ Public Class ChartBuilder
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_RETURN, GetType(Double)))
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DRAWDOWN, GetType(Double)))
 
-        Dim worst As Double = Integer.MinValue
-        Dim best As Double = Integer.MaxValue
+        Dim best As Double = Integer.MinValue
+        Dim worst As Double = Integer.MaxValue
 
         With res
             Dim tMonthlyEqC As List(Of pmReports.ReportPeriodic.EquityPeriod) = res.MonthlyData
@@ -1129,13 +1128,12 @@ Public Class ChartBuilder
                 tDRrow = tDstable.NewRow
                 tReturn = tMonthlyEqC(mx).PctChange
                 tDrawdown = -tMonthlyEqC(mx).Drawdown
-                ' worst collects the highest and best the lowest value across both series, so
-                ' best feeds MinimumY and worst feeds MaximumY. They are seeded with
-                ' Integer.MinValue and Integer.MaxValue.
-                If worst < tReturn Then worst = tReturn
-                If best > tReturn Then best = tReturn
-                If worst < tDrawdown Then worst = tDrawdown
-                If best > tDrawdown Then best = tDrawdown
+                ' best collects the highest and worst the lowest value across both series.
+                ' They are seeded with Integer.MinValue and Integer.MaxValue.
+                If best < tReturn Then best = tReturn
+                If worst > tReturn Then worst = tReturn
+                If best < tDrawdown Then best = tDrawdown
+                If worst > tDrawdown Then worst = tDrawdown
 
                 tDRrow(0) = tMonthlyEqC(mx).StartDate
                 tDRrow(1) = tReturn
@@ -1154,8 +1152,8 @@ Public Class ChartBuilder
 
         'Add  the infoList to the dataset
         tDRrow(0) = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_MONTHLY_RETURN_AND_DRAWDOWN_PCT
-        tDRrow(1) = best
-        tDRrow(2) = worst
+        tDRrow(1) = worst
+        tDRrow(2) = best
         tDRrow(3) = res.GetInfoValue("CURRENCYSYMBOL")
         tInfoDs.Rows.Add(tDRrow)
         tInfoDs.TableName = "Config"
@@ -1188,8 +1186,8 @@ Public Class ChartBuilder
 
         Dim tDRrow As DataRow
         Dim tDailyReturn As List(Of pmReports.ReportPeriodic.EquityPeriod) = res.DailyData
-        Dim tBeginingEquity As Double = res.InitialCapital
-        Dim tRunningEquity As Double = tBeginingEquity
+        Dim tBeginningEquity As Double = res.InitialCapital
+        Dim tRunningEquity As Double = tBeginningEquity
 
         For iPeriod As Integer = 0 To tDailyReturn.Count - 1
 
@@ -1199,8 +1197,8 @@ Public Class ChartBuilder
             ' Example: capital 100000 with daily changes +2000 then -500 gives 0.02, then
             ' 0.015.
             tRunningEquity += tDailyReturn(iPeriod).Change
-            If tBeginingEquity <> 0 Then
-                tdbReturnVar = (tRunningEquity / tBeginingEquity) - 1
+            If tBeginningEquity <> 0 Then
+                tdbReturnVar = (tRunningEquity / tBeginningEquity) - 1
             Else
                 tdbReturnVar = 0
             End If
@@ -1251,7 +1249,7 @@ Public Class ChartBuilder
         Dim tInfoDs As New Data.DataTable
         Dim tDstable As New Data.DataTable
         Dim tDSRow As Data.DataRow
-        Dim tvalue, cummProf As Double
+        Dim tvalue, tInstProfit As Double
         Dim othervalue As Double = 0
         Dim mx As Integer = 0
         Dim i As Integer
@@ -1271,7 +1269,6 @@ Public Class ChartBuilder
                     isprofit = (.InstrumentNetProfit(i) < 0)
                 End If
                 If isprofit Then
-                    cumProf = cumProf + .InstrumentNetProfit(i)
                     mx = mx + 1
                 End If
             Next
@@ -1292,17 +1289,17 @@ Public Class ChartBuilder
                     isprofit = (.InstrumentNetProfit(i) < 0)
                 End If
                 If isprofit Then
-                    cummProf = .InstrumentNetProfit(i)
+                    tInstProfit = .InstrumentNetProfit(i)
                     ' Up to 12 contributors all get their own bar. With 13 or more, only those
                     ' above tvalue do, and the rest are summed into "Other Markets".
-                    If mx < 13 Or cummProf > tvalue Then
+                    If mx < 13 Or tInstProfit > tvalue Then
 
                         profitmarket += 1
                         tDSRow(0) = .InstrumentSymbol(i)
-                        tDSRow(1) = cummProf
+                        tDSRow(1) = tInstProfit
                         tDstable.Rows.Add(tDSRow)
                     Else
-                        othervalue = othervalue + cummProf
+                        othervalue = othervalue + tInstProfit
                     End If
                 End If
             Next
@@ -1373,7 +1370,7 @@ Public Class ChartBuilder
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_UNDERWATERPCT, GetType(Double)))
         tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_NEWPEAK, GetType(Double)))
 
-        Dim worstPct, ddPct, tPeriodPct As Double
+        Dim worstPct, tNewPeakPct, tPeriodPct As Double
         Dim i As Integer
         Dim tStartingEquity As Double
         Dim tRunningEquity As Double
@@ -1381,16 +1378,16 @@ Public Class ChartBuilder
             tStartingEquity = .InitialCapital
             tRunningEquity = tStartingEquity
             worstPct = 0
-            ddPct = 0
+            tNewPeakPct = 0
             'Find the last gain to a new peak, used as the height of the new peak markers
             For i = 0 To tDSTimesByDate.Count - 1
                 tRunningEquity += tDSTimesByDate(i).Change
                 ' Reaching the peak exactly counts as a new peak, here and in the second pass.
                 ' Example: capital 100000 with changes +5000, -2000, +4000 sets peaks at
-                ' 105000 (gain 0.05) and 107000 (gain 2000/105000, about 0.019), so ddPct ends
-                ' near 0.019.
+                ' 105000 (gain 0.05) and 107000 (gain 2000/105000, about 0.019), so tNewPeakPct
+                ' ends near 0.019.
                 If tRunningEquity >= tStartingEquity Then
-                    ddPct = (tRunningEquity - tStartingEquity) / tStartingEquity
+                    tNewPeakPct = (tRunningEquity - tStartingEquity) / tStartingEquity
                     tStartingEquity = tRunningEquity
                 End If
             Next
@@ -1399,7 +1396,7 @@ Public Class ChartBuilder
             tRunningEquity = tStartingEquity
             ' A tenth of the last gain to a new peak becomes the height of the new-peak
             ' markers and MaximumY. With the example above, that is about 0.0019.
-            ddPct = ddPct / 10
+            tNewPeakPct = tNewPeakPct / 10
             For i = 0 To tDSTimesByDate.Count - 1
                 tDSRow = tDstable.NewRow
                 tDSRow(0) = tDSTimesByDate(i).StartDate.ToString(tStyleStr)
@@ -1408,7 +1405,7 @@ Public Class ChartBuilder
                 If tRunningEquity >= tStartingEquity Then
                     tPeriodPct = 0
                     tDSRow(1) = 0
-                    tDSRow(2) = ddPct
+                    tDSRow(2) = tNewPeakPct
                     tStartingEquity = tRunningEquity
 
                 Else
@@ -1452,7 +1449,7 @@ Public Class ChartBuilder
         End Select
 
         tDSRow(1) = worstPct
-        tDSRow(2) = ddPct
+        tDSRow(2) = tNewPeakPct
         tInfoDs.Rows.Add(tDSRow)
 
 
@@ -1897,20 +1894,20 @@ Public Class ChartBuilder
     ''' </summary>
     Public Shared Function CreateDistributionReturns(ByVal iType As pmCharts.pmChart.pexChartType, ByVal res As dspAnalysis) As DataSet
         Dim tPeriods As List(Of pmReports.ReportPeriodic.EquityPeriod)
-        Dim tCharTitle As String = ""
+        Dim tChartTitle As String = ""
         Select Case iType
             Case pmCharts.pmChart.pexChartType.pexHistoDailyPctReturn
-                tCharTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_DAILY_RETURN_PCT
+                tChartTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_DAILY_RETURN_PCT
                 tPeriods = res.DailyData
             Case pmCharts.pmChart.pexChartType.pexHistoWeeklyPctReturn
-                tCharTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_WEEKLY_RETURN_PCT
+                tChartTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_WEEKLY_RETURN_PCT
                 tPeriods = res.WeeklyData
             Case pmCharts.pmChart.pexChartType.pexHistoMonthlyPctReturn
                 tPeriods = res.MonthlyData
-                tCharTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_MONTHLY_RETURN_PCT
+                tChartTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_MONTHLY_RETURN_PCT
             Case Else
                 tPeriods = res.AnnualData
-                tCharTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_ANNUAL_RETURN_PCT
+                tChartTitle = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_ANNUAL_RETURN_PCT
         End Select
 
         'Now find the maximum and minimum values.
@@ -2029,7 +2026,7 @@ Public Class ChartBuilder
 
         Dim tDSRowInfo As Data.DataRow
         tDSRowInfo = tInfoDs.NewRow
-        tDSRowInfo(0) = tCharTitle
+        tDSRowInfo(0) = tChartTitle
         ' MinimumY is 0 and MaximumY is the largest bucket count; the CurrencySymbol slot is
         ' filled even though the values are counts.
         tDSRowInfo(1) = 0
@@ -2139,7 +2136,7 @@ Public Class ChartBuilder
             Dim tDailyEqD As List(Of pmReports.ReportPeriodic.EquityPeriod) = res.DailyData
             Dim tHWM As Double
 
-            Dim tDasyReturn As Double
+            Dim tDayReturn As Double
             Dim tDayDrawDown As Double
 
             tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DATE, GetType(System.DateTime)))
@@ -2166,18 +2163,18 @@ Public Class ChartBuilder
                     tDayDrawDown = (tRunningEquity - tHWM) / tHWM
                 End If
                 If tInitialCapital <> 0 Then
-                    tDasyReturn = tRunningEquity / tInitialCapital - 1
+                    tDayReturn = tRunningEquity / tInitialCapital - 1
                 Else
-                    tDasyReturn = 0
+                    tDayReturn = 0
                 End If
                 tDateNow = tDailyEqD(tDay).StartDate
-                If best < tDasyReturn Then best = tDasyReturn
-                If worst > tDasyReturn Then worst = tDasyReturn
+                If best < tDayReturn Then best = tDayReturn
+                If worst > tDayReturn Then worst = tDayReturn
                 If worst > tDayDrawDown Then worst = tDayDrawDown
                 If best < tDayDrawDown Then best = tDayDrawDown
 
                 tDRrow(0) = tDateNow
-                tDRrow(1) = tDasyReturn
+                tDRrow(1) = tDayReturn
                 tDRrow(2) = tDayDrawDown
                 tDstable.Rows.Add(tDRrow)
             Next
@@ -2212,8 +2209,8 @@ Public Class ChartBuilder
     ''' </summary>
     Public Shared Function CreateUnusedCapital(ByVal res As dspAnalysis) As DataSet
         Dim tBar As Integer
-        Dim valueLarge As Double
         Dim valueSmall As Double
+        Dim valueLarge As Double
         Dim runningEquity As Double
         Dim DSBarDate As Date
         Dim tDs As New DataSet()
@@ -2224,26 +2221,24 @@ Public Class ChartBuilder
             runningEquity = .InitialCapital
             tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_DATE, GetType(System.DateTime)))
             tDstable.Columns.Add(New Data.DataColumn(pmResources.Properties.Resources.STR_REPORT_PCT, GetType(Double)))
-            valueSmall = Double.MinValue
-            valueLarge = Double.MaxValue
+            valueLarge = Double.MinValue
+            valueSmall = Double.MaxValue
             DSBarDate = DateAndTime.Today
             Dim tDRrow As Data.DataRow
             For tBar = 0 To res.BarCount - 1
                 tDRrow = tDstable.NewRow
                 DSBarDate = res.BarDate(tBar)
                 runningEquity = res.EquityCashOnHand(tBar)
-                ' valueSmall collects the highest and valueLarge the lowest value, so
-                ' valueLarge feeds MinimumY and valueSmall feeds MaximumY.
-                If valueSmall < runningEquity Then valueSmall = runningEquity
-                If valueLarge > runningEquity Then valueLarge = runningEquity
+                If valueLarge < runningEquity Then valueLarge = runningEquity
+                If valueSmall > runningEquity Then valueSmall = runningEquity
                 tDRrow(0) = DSBarDate
                 tDRrow(1) = runningEquity
                 tDstable.Rows.Add(tDRrow)
             Next
             tDRrow = tDstable.NewRow
 
-            If valueSmall < runningEquity Then valueSmall = runningEquity
-            If valueLarge > runningEquity Then valueLarge = runningEquity
+            If valueLarge < runningEquity Then valueLarge = runningEquity
+            If valueSmall > runningEquity Then valueSmall = runningEquity
 
             tDRrow(0) = DSBarDate
             tDRrow(1) = runningEquity
@@ -2260,15 +2255,15 @@ Public Class ChartBuilder
         tInfoDs.Columns.Add(New Data.DataColumn("CurrencySymbol", GetType(String)))
 
         ' A negative minimum adds a ConstantLines column holding 0 to Config.
-        If valueLarge < 0 Then tInfoDs.Columns.Add(New Data.DataColumn("ConstantLines", GetType(String)))
+        If valueSmall < 0 Then tInfoDs.Columns.Add(New Data.DataColumn("ConstantLines", GetType(String)))
 
         'Add  the infoList to the dataset
         Dim tInfoRow As Data.DataRow = tInfoDs.NewRow
         tInfoRow(0) = pmResources.Properties.Resources.DISPLAY_CHART_TYPE_UNUSED_CAPITAL
-        tInfoRow(1) = valueLarge
-        tInfoRow(2) = valueSmall
+        tInfoRow(1) = valueSmall
+        tInfoRow(2) = valueLarge
         tInfoRow(3) = res.GetInfoValue("CURRENCYSYMBOL")
-        If valueLarge < 0 Then
+        If valueSmall < 0 Then
             tInfoRow(4) = 0
         End If
         tInfoDs.Rows.Add(tInfoRow)
@@ -2298,7 +2293,7 @@ Public Class ChartBuilder
 
         Dim i As Integer
 
-        Dim tTDIByDateList As New System.Collections.SortedList
+        Dim tEffByTradeRow As New System.Collections.SortedList
         Dim tTradeDS As DataTable = res.TradeTable
         If tTradeDS IsNot Nothing Then
             For iTrade As Integer = 0 To tTradeDS.Rows.Count - 1
@@ -2319,18 +2314,18 @@ Public Class ChartBuilder
                     ' NaN efficiencies are dropped here, so they count neither in the rows nor
                     ' in the mean.
                     If Not Double.IsNaN(Ek) Then
-                        tTDIByDateList.Add(iTrade, Ek)
+                        tEffByTradeRow.Add(iTrade, Ek)
                     End If
 
                 End If
             Next
         End If
 
-        For i = 0 To tTDIByDateList.Count - 1
+        For i = 0 To tEffByTradeRow.Count - 1
             tDRrow = tDstable.NewRow
-            Dim tTradeRowID As Integer = CInt(tTDIByDateList.GetKey(i))
+            Dim tTradeRowID As Integer = CInt(tEffByTradeRow.GetKey(i))
 
-            Ek = CDbl(tTDIByDateList.Item(tTradeRowID))
+            Ek = CDbl(tEffByTradeRow.Item(tTradeRowID))
             tDRrow(1) = dspBase.GetDBInteger(tTradeDS.Rows(tTradeRowID), "TradeNumber")
             If Ek > tBest Then tBest = Ek
             If Ek < tWorst Then tWorst = Ek
@@ -2339,8 +2334,8 @@ Public Class ChartBuilder
             tDstable.Rows.Add(tDRrow)
         Next
         ' Mean over the kept trades, rounded to 4 decimals; with no kept trades it stays 0.
-        If tTDIByDateList.Count > 0 Then
-            tTotEff /= tTDIByDateList.Count
+        If tEffByTradeRow.Count > 0 Then
+            tTotEff /= tEffByTradeRow.Count
             tTotEff = Math.Round(tTotEff, 4)
         End If
         tDstable.TableName = "TotEff"
