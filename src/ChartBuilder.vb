@@ -777,8 +777,8 @@ Public Class ChartBuilder
             Dim tStockID As Integer = res.InstrumentID(iSym)
             ' tDisplayIdx is the position in displaySymbols and becomes the column suffix and
             ' the Legends ID. Each entry of displaySymbols must be a distinct ID of an
-            ' instrument in res. The row loop below writes columns e0..eN for every position, and IndexOf
-            ' returns only the first match of a repeated ID.
+            ' instrument in res. The row loop below writes columns e0..eN for every position,
+            ' and IndexOf returns only the first match of a repeated ID.
             Dim tDisplayIdx As Integer = Array.IndexOf(displaySymbols, tStockID)
             If tDisplayIdx < 0 Then Continue For
 
